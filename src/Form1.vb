@@ -27,26 +27,36 @@ Public Class Form1
         End Try
 
         Dim bErr As Boolean = False
-        Using zip As ZipArchive = ZipFile.OpenRead(tmpPath)
+        Try
+            Using zip As ZipArchive = ZipFile.OpenRead(tmpPath)
 
-            For Each entry As ZipArchiveEntry In zip.Entries
-                Try
-                    Dim filePath As String = System.IO.Path.Combine(dirPath, entry.FullName)
+                For Each entry As ZipArchiveEntry In zip.Entries
+                    Try
+                        Dim filePath As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(dirPath, entry.FullName))
+                        If Not filePath.StartsWith(dirPath & System.IO.Path.DirectorySeparatorChar, StringComparison.Ordinal) Then
+                            Throw New System.IO.IOException("展開先がフォルダーの外です: " & entry.FullName)
+                        End If
 
-                    '展開先のディレクトリが存在しない場合は、作成する
-                    Dim dirToExtract As String
-                    dirToExtract = System.IO.Path.GetDirectoryName(filePath)
-                    If System.IO.Directory.Exists(dirToExtract) = False Then
-                        MakeFolder(dirToExtract)
-                    End If
+                        '展開先のディレクトリが存在しない場合は、作成する
+                        Dim dirToExtract As String
+                        dirToExtract = System.IO.Path.GetDirectoryName(filePath)
+                        If System.IO.Directory.Exists(dirToExtract) = False Then
+                            MakeFolder(dirToExtract)
+                        End If
 
-                    entry.ExtractToFile(filePath, True)
-                Catch ex As Exception
-                    MsgBox(ex.Message)
-                    bErr = True
-                End Try
-            Next
-        End Using
+                        'ディレクトリのエントリはフォルダーを作るだけにする
+                        If entry.Name = "" Then Continue For
+                        entry.ExtractToFile(filePath, True)
+                    Catch ex As Exception
+                        MsgBox(ex.Message)
+                        bErr = True
+                    End Try
+                Next
+            End Using
+        Catch ex As Exception
+            MsgBox(ex.Message)
+            bErr = True
+        End Try
 
         Try
             Kill(tmpPath)

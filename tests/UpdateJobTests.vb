@@ -15,6 +15,7 @@ Public Class UpdateJobTests
     Public Sub New()
         Directory.CreateDirectory(appDir)
         Directory.CreateDirectory(Path.Combine(releaseDir, "data"))
+        Directory.CreateDirectory(Path.Combine(releaseDir, "empty"))
         For Each name As String In {"MANDARA10Update.exe", "MANDARA10Update.exe.config"}
             File.Copy(Path.Combine(repoRoot, "src", "bin", "Debug", "net48", name), Path.Combine(appDir, name))
         Next
@@ -62,6 +63,7 @@ Public Class UpdateJobTests
     Private Sub AssertReleaseUnpacked()
         Assert.Equal("new", File.ReadAllText(Path.Combine(appDir, "readme.txt")))
         Assert.Equal("info", File.ReadAllText(Path.Combine(appDir, "data", "info.txt")))
+        Assert.True(Directory.Exists(Path.Combine(appDir, "empty")))
     End Sub
 
     Private Sub StartServer()

@@ -1,6 +1,7 @@
 ' 更新サーバーの代役（stub）です。本物の更新サーバーはここでは使えません。
 ' ループバックの指定ポートで待ち受け、Form1.vb が要求するパスにだけ、
-' リリースフォルダーの全ファイルをその相対パスの名前で詰めた zip を、要求のたびに作って返します。
+' リリースフォルダーの全フォルダーと全ファイルを、多くのアーカイバーと同じようにその相対パスの名前
+' （フォルダーは末尾に /）で詰めた zip を、要求のたびに作って返します。
 ' ほかのパスは 404 です。更新プログラムは http_proxy でここに向けます。
 ' 使い方: mono UpdateServer.exe リリースフォルダー ポート
 Module UpdateServer
@@ -36,6 +37,9 @@ Module UpdateServer
     Private Function MakeZip(ByVal release As String) As Byte()
         Using buffer As New MemoryStream()
             Using zip As New ZipArchive(buffer, ZipArchiveMode.Create, True)
+                For Each folder As String In Directory.GetDirectories(release, "*", SearchOption.AllDirectories)
+                    zip.CreateEntry(folder.Substring(release.Length + 1) & "/")
+                Next
                 For Each file As String In Directory.GetFiles(release, "*", SearchOption.AllDirectories)
                     zip.CreateEntryFromFile(file, file.Substring(release.Length + 1))
                 Next
